@@ -41,7 +41,7 @@ Public Class clsPairParser
     Sub New(ByVal a_sPath As String)
         InitLang(a_sPath)
         m_Logger = New clsLogger()
-        m_Consumer = New clsConsumer()
+        m_Consumer = New clsConsumer(a_sPath)
         ' Stack of store positions. Level 0 stays at 0, so top-level searches start at the
         ' beginning.
         ReDim m_FindLineNo(0)
