@@ -47,6 +47,7 @@ Public Class clsXrdOutput
     Public Sub New(ByRef a_Pair As clsPairParser, ByVal a_sPath As String)
         m_Pp = a_Pair
         m_Consumer = New clsConsumer(a_sPath)
+        m_Logger = New clsLogger()
         LoadDefs(a_sPath)
     End Sub
 
