@@ -42,13 +42,13 @@ Partial Public Class clsConsumer
         Dim l_Position As Integer
         Dim l_Path As String
 
-        ' Keeps everything up to and including the last backslash, so "C:\in\file.rc" stores
-        ' "C:\in\". A backslash as the first character ends the loop.
-        l_Position = InStr(a_FileName, "\")
-        While l_Position > 1
+        ' Keeps everything up to and including the last directory separator of the platform, so
+        ' "C:\in\file.rc" stores "C:\in\" and "/home/user/app/app.rcp" stores "/home/user/app/".
+        l_Position = InStr(a_FileName, IO.Path.DirectorySeparatorChar)
+        While l_Position > 0
             l_Path = l_Path & Left(a_FileName, l_Position)
             a_FileName = Mid(a_FileName, l_Position + 1)
-            l_Position = InStr(a_FileName, "\")
+            l_Position = InStr(a_FileName, IO.Path.DirectorySeparatorChar)
         End While
 
         m_InputPath = l_Path
