@@ -403,9 +403,9 @@ Public Class clsPairParser
 
         m_cStore = m_cStore + 2
         ReDim Preserve m_Store(1, m_cStore)
-        For i = m_cStore - 2 To a_LineNo + 1 Step -1
-            m_Store(0, i + 1) = m_Store(0, i)
-            m_Store(1, i + 1) = m_Store(1, i)
+        For i = m_cStore - 3 To a_LineNo Step -1
+            m_Store(0, i + 2) = m_Store(0, i)
+            m_Store(1, i + 2) = m_Store(1, i)
         Next i
 
         m_Store(0, a_LineNo) = "AT"
@@ -507,7 +507,7 @@ Public Class clsPairParser
                 Next
                 ' The first non-numeric word has already been taken off the line. Putting it back
                 ' lets the outer loop parse it next.
-                a_sLine = value(count) & a_sLine
+                a_sLine = Trim(value(count) & " " & a_sLine)
             Else
                 Store(a_sWord, KeyType, value(0), Action)
             End If
