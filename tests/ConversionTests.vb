@@ -1,0 +1,139 @@
+''' <summary>
+''' The conversion job, and the rules of pairs.ini and xrdmodel.ini that it rests on.
+''' </summary>
+Public Class ConversionTests
+
+    Private Const Note As String = "Please note that some elements from the input file might be ignored."
+
+    <Fact> Public Sub ConvertsFormMenuAlertAndBitmap()
+        Dim l_Folder As String = NewFolder()
+        Dim l_Log As String
+        IO.File.WriteAllText(IO.Path.Combine(l_Folder, "ids.h"), "#define MainForm 1000" & vbLf & "#define MainMenu 1100" & vbLf)
+        Using l_Bitmap As New Drawing.Bitmap(16, 8, Drawing.Imaging.PixelFormat.Format1bppIndexed)
+            l_Bitmap.Save(IO.Path.Combine(l_Folder, "pic.bmp"), Drawing.Imaging.ImageFormat.Bmp)
+        End Using
+
+        Dim l_Xrd As Xml.XmlDocument = Convert( _
+            "#include ""ids.h""" & vbLf & _
+            "FORM ID MainForm AT (0 0 160 160)" & vbLf & "MENUID MainMenu" & vbLf & "BEGIN" & vbLf & _
+            "  TITLE ""Main""" & vbLf & "  BUTTON ""OK"" ID 1001 AT (10 140 AUTO AUTO)" & vbLf & "END" & vbLf & _
+            "MENU ID MainMenu" & vbLf & "BEGIN" & vbLf & "  PULLDOWN ""File""" & vbLf & "  BEGIN" & vbLf & _
+            "    MENUITEM ""Quit"" ID 1101 ""Q""" & vbLf & "  END" & vbLf & "END" & vbLf & _
+            "ALERT ID 3000" & vbLf & "BEGIN" & vbLf & "  TITLE ""Oops""" & vbLf & "  MESSAGE ""Sure?""" & vbLf & _
+            "  BUTTONS ""Yes""" & vbLf & "END" & vbLf & _
+            "BITMAP ID 4000 ""pic.bmp""" & vbLf, l_Log, l_Folder)
+
+        Assert.Equal(Note & vbCrLf, l_Log)
+        Assert.Equal("FORM_RESOURCE MENU_BAR_RESOURCE ALERT_RESOURCE BITMAP_RESOURCE", _
+                     String.Join(" ", l_Xrd.DocumentElement.ChildNodes.Cast(Of Xml.XmlNode)().Select(Function(n) n.Name)))
+        Assert.Equal("1000 1000 1100 1100", Values(l_Xrd, "//FORM_RESOURCE/@RESOURCE_ID | //FORM_ID | //FORM_RESOURCE/MENU_ID | //MENU_BAR_RESOURCE/@RESOURCE_ID"))
+        Assert.Equal("""Main"" 1001 10 140 25 12", Values(l_Xrd, "//FORM_TITLE/TEXT | //FORM_BUTTON/ID | //FORM_BUTTON/BOUNDS/*"))
+        Assert.Equal("""File"" 1101 ""Quit"" ""Q""", Values(l_Xrd, "//MENU/TITLE | //MENU_ITEM/*"))
+        Assert.Equal("INFORMATION_ALERT ""Oops"" ""Sure?"" ""Yes""", Values(l_Xrd, "//ALERT_TYPE | //ALERT_RESOURCE/TITLE | //MESSAGE | //BUTTONS/TEXT"))
+        Assert.Equal("16 8 1 ""pic.bmp""", Values(l_Xrd, "//BITMAP/WIDTH | //BITMAP/HEIGHT | //BIT_DEPTH | //BITMAP_FILE"))
+    End Sub
+
+    <Fact> Public Sub FontTablesSizeAutoAndCenteredControls()
+        Dim l_Xrd As Xml.XmlDocument = Convert( _
+            "FORM ID 1 AT (0 0 160 160)" & vbLf & "BEGIN" & vbLf & _
+            "  BUTTON ""OK"" ID 2 AT (CENTER@50 140 AUTO AUTO)" & vbLf & _
+            "  BUTTON ""OK"" ID 3 AT (0 0 AUTO AUTO) FONT 2" & vbLf & _
+            "  LABEL ""Name:"" ID 4 AT (CENTER 30)" & vbLf & "END" & vbLf)
+
+        Assert.Equal("38 140 25 12 0 0 27 15", Values(l_Xrd, "//FORM_BUTTON/BOUNDS/*"))
+        Assert.Equal("61 30", Values(l_Xrd, "//FORM_LABEL/LOCATION/*"))
+    End Sub
+
+    <Fact> Public Sub AtTermsTakeThePreviousRectangle()
+        Dim l_Xrd As Xml.XmlDocument = Convert( _
+            "FORM ID 1 AT (0 0 160 160)" & vbLf & "BEGIN" & vbLf & _
+            "  BUTTON ""A"" ID 2 AT (10 20 30 40)" & vbLf & _
+            "  BUTTON ""B"" ID 3 AT (PREVRIGHT+5 PREVTOP PREVWIDTH PREVHEIGHT-2*5)" & vbLf & _
+            "  BUTTON ""C"" ID 4 AT (PREVLEFT PREVBOTTOM+4 2+3*4 7/2)" & vbLf & "END" & vbLf)
+
+        Assert.Equal("10 20 30 40 45 20 30 30 45 54 14 3", Values(l_Xrd, "//FORM_BUTTON/BOUNDS/*"))
+    End Sub
+
+    <Fact> Public Sub IdsComeFromIncludesOrAreHandedOut()
+        Dim l_Folder As String = NewFolder()
+        IO.File.WriteAllText(IO.Path.Combine(l_Folder, "ids.h"), "#define OkButton 1001" & vbLf)
+
+        Dim l_Xrd As Xml.XmlDocument = Convert( _
+            "#include ""ids.h""" & vbLf & "FORM ID 1000 AT (0 0 160 160)" & vbLf & "DEFAULTBTNID Nowhere" & vbLf & _
+            "BEGIN" & vbLf & "  BUTTON ""A"" ID OkButton AT (0 0 9 9)" & vbLf & _
+            "  BUTTON ""B"" ID Loose AT (0 0 9 9)" & vbLf & "  BUTTON ""C"" AUTOID AT (0 0 9 9)" & vbLf & _
+            "  BUTTON ""D"" ID Loose AT (0 0 9 9)" & vbLf & "END" & vbLf, , l_Folder)
+
+        Assert.Equal("0", Values(l_Xrd, "//DEFAULT_BUTTON"))
+        Assert.Equal("1001 1002 1003 1002", Values(l_Xrd, "//FORM_BUTTON/ID"))
+    End Sub
+
+    <Fact> Public Sub ContinuedStringsAlternatePositionsAndNumberLists()
+        Dim l_Log As String
+        Dim l_Xrd As Xml.XmlDocument = Convert( _
+            "FORM ID 1 AT (0 0 160 160)" & vbLf & "BEGIN" & vbLf & _
+            "  LABEL ""Sample ""\" & vbLf & "        ""text"" AUTOID AT (1 2)" & vbLf & _
+            "  PUSHBUTTON ""1"" ID 10 GROUP 3 10 70 20 12" & vbLf & _
+            "  TABLE ID 11 AT (0 90 100 22) COLUMNWIDTHS 40 60 ROWS 2 COLUMNS 2" & vbLf & "END" & vbLf, l_Log)
+
+        Assert.Equal(Note & vbCrLf, l_Log)
+        Assert.Equal("""Sample text""", Values(l_Xrd, "//FORM_LABEL/TEXT"))
+        Assert.Equal("10 70 20 12 3", Values(l_Xrd, "//FORM_PUSH_BUTTON/BOUNDS/* | //FORM_PUSH_BUTTON/GROUP_ID"))
+        Assert.Equal("40 60 11 11", Values(l_Xrd, "//COLUMN_WIDTH | //ROW_HEIGHT"))
+    End Sub
+
+    <Fact> Public Sub FlagsModalAndAlertTypeTurnOverDefaults()
+        Dim l_Xrd As Xml.XmlDocument = Convert( _
+            "FORM ID 1 AT (0 0 160 160)" & vbLf & "BEGIN" & vbLf & _
+            "  BUTTON ""A"" ID 2 AT (0 0 9 9)" & vbLf & "  BUTTON ""B"" ID 3 AT (0 0 9 9) NOFRAME RIGHTANCHOR" & vbLf & _
+            "  CHECKBOX ""C"" ID 4 AT (0 0 9 9)" & vbLf & "  CHECKBOX ""D"" ID 5 AT (0 0 9 9) CHECKED" & vbLf & _
+            "  FIELD ID 6 AT (0 0 9 9)" & vbLf & "  FIELD ID 7 AT (0 0 9 9) UNDERLINED" & vbLf & "END" & vbLf & _
+            "FORM ID 8 AT (0 0 160 160)" & vbLf & "MODAL" & vbLf & "BEGIN" & vbLf & "END" & vbLf & _
+            "ALERT ID 9" & vbLf & "WARNING" & vbLf & "BEGIN" & vbLf & "END" & vbLf & _
+            "ALERT ID 10" & vbLf & "BEGIN" & vbLf & "END" & vbLf)
+
+        Assert.Equal("TRUE STANDARD_BUTTON_FRAME FALSE NO_BUTTON_FRAME", Values(l_Xrd, "//BUTTON_FRAME | //FORM_BUTTON/LEFT_ANCHOR"))
+        Assert.Equal("False True", Values(l_Xrd, "//SELECTED"))
+        Assert.Equal("NO_UNDERLINE GRAY_UNDERLINE", Values(l_Xrd, "//UNDERLINE"))
+        Assert.Equal("FALSE FALSE TRUE TRUE", Values(l_Xrd, "//MODAL | //SAVE_BEHIND"))
+        Assert.Equal("WARNING_ALERT INFORMATION_ALERT", Values(l_Xrd, "//ALERT_TYPE"))
+    End Sub
+
+    <Fact> Public Sub PulldownsKeepTheirOwnItems()
+        Dim l_Log As String
+        Dim l_Xrd As Xml.XmlDocument = Convert( _
+            "MENU ID 1100" & vbLf & "BEGIN" & vbLf & "  PULLDOWN ""Options""" & vbLf & "  BEGIN" & vbLf & _
+            "    MENUITEM ""About"" ID 1101 ""A""" & vbLf & "    MENUITEM SEPARATOR" & vbLf & _
+            "    MENUITEM ""Help"" ID 1102" & vbLf & "  END" & vbLf & "  PULLDOWN ""Edit""" & vbLf & "  BEGIN" & vbLf & _
+            "    MENUITEM ""Copy"" ID 1111 ""C""" & vbLf & "  END" & vbLf & "END" & vbLf, l_Log)
+
+        Assert.Equal(Note & vbCrLf, l_Log)
+        Assert.Equal("1101 ""About"" ""A"" TRUE 1102 ""Help""", Values(l_Xrd, "//MENU[1]/MENU_ITEMS/MENU_ITEM/*"))
+        Assert.Equal("1111 ""Copy"" ""C""", Values(l_Xrd, "//MENU[2]/MENU_ITEMS/MENU_ITEM/*"))
+        Assert.Equal("0 0 0 0 0 0 0 0", Values(l_Xrd, "//MENU[2]/BOUNDS/* | //MENU[2]/TITLE_BOUNDS/*"))
+
+        Dim l_Error As Exception = Assert.ThrowsAny(Of Exception)(Function() Convert( _
+            "MENU ID 1100" & vbLf & "BEGIN" & vbLf & "  PULLDOWN" & vbLf & "  BEGIN" & vbLf & "  END" & vbLf & "END" & vbLf))
+        Assert.Equal("PULLDOWN not correcly defined in input file.", l_Error.Message)
+    End Sub
+
+    <Fact> Public Sub UnknownKeywordsAndMissingElementsAreLogged()
+        Dim l_Log As String
+        Dim l_Xrd As Xml.XmlDocument = Convert( _
+            "/* two" & vbLf & "   lines */" & vbLf & "FORM ID 1" & vbLf & "// no AT" & vbLf & _
+            "BEGIN" & vbLf & "  LABEL ""x"" AUTOID AT (1 1)" & vbLf & "  SLIDER" & vbLf & "END" & vbLf, l_Log)
+
+        Assert.Equal(Note & vbCrLf & "Unknown keyword 'SLIDER' at line 5" & vbCrLf & _
+                     "Keyword at not found in input file." & vbCrLf, l_Log)
+        Assert.Equal("1 True", Values(l_Xrd, "//FORM_ID | //FORM_RESOURCE/*[2]"))
+    End Sub
+
+    <Fact> Public Sub StorePathKeepsTheFolderOfThePlatformPath()
+        Dim l_Consumer As New clsConsumer(StartPath)
+        Dim l_Separator As String = IO.Path.DirectorySeparatorChar
+
+        l_Consumer.StorePath(l_Separator & "home" & l_Separator & "app" & l_Separator & "app.rcp")
+
+        Assert.Equal(l_Separator & "home" & l_Separator & "app" & l_Separator, l_Consumer.GetPath())
+    End Sub
+End Class
