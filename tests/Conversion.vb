@@ -37,6 +37,13 @@ Friend Module Conversion
     End Function
 
     ''' <summary>
+    ''' The lines of a script, each ended by a line feed.
+    ''' </summary>
+    Public Function Lines(ByVal ParamArray a_Lines() As String) As String
+        Return Join(a_Lines, vbLf) & vbLf
+    End Function
+
+    ''' <summary>
     ''' The text of every node that a_Path selects, joined by spaces.
     ''' </summary>
     Public Function Values(ByVal a_Xrd As Xml.XmlDocument, ByVal a_Path As String) As String

@@ -7,21 +7,23 @@ Public Class ConversionTests
 
     <Fact> Public Sub ConvertsFormMenuAlertAndBitmap()
         Dim l_Folder As String = NewFolder()
-        Dim l_Log As String
-        IO.File.WriteAllText(IO.Path.Combine(l_Folder, "ids.h"), "#define MainForm 1000" & vbLf & "#define MainMenu 1100" & vbLf)
+        Dim l_Log As String = ""
+        IO.File.WriteAllText(IO.Path.Combine(l_Folder, "ids.h"), Lines("#define MainForm 1000", "#define MainMenu 1100"))
         Using l_Bitmap As New Drawing.Bitmap(16, 8, Drawing.Imaging.PixelFormat.Format1bppIndexed)
             l_Bitmap.Save(IO.Path.Combine(l_Folder, "pic.bmp"), Drawing.Imaging.ImageFormat.Bmp)
         End Using
 
-        Dim l_Xrd As Xml.XmlDocument = Convert( _
-            "#include ""ids.h""" & vbLf & _
-            "FORM ID MainForm AT (0 0 160 160)" & vbLf & "MENUID MainMenu" & vbLf & "BEGIN" & vbLf & _
-            "  TITLE ""Main""" & vbLf & "  BUTTON ""OK"" ID 1001 AT (10 140 AUTO AUTO)" & vbLf & "END" & vbLf & _
-            "MENU ID MainMenu" & vbLf & "BEGIN" & vbLf & "  PULLDOWN ""File""" & vbLf & "  BEGIN" & vbLf & _
-            "    MENUITEM ""Quit"" ID 1101 ""Q""" & vbLf & "  END" & vbLf & "END" & vbLf & _
-            "ALERT ID 3000" & vbLf & "BEGIN" & vbLf & "  TITLE ""Oops""" & vbLf & "  MESSAGE ""Sure?""" & vbLf & _
-            "  BUTTONS ""Yes""" & vbLf & "END" & vbLf & _
-            "BITMAP ID 4000 ""pic.bmp""" & vbLf, l_Log, l_Folder)
+        Dim l_Xrd As Xml.XmlDocument = Convert(Lines( _
+            "#include ""ids.h""", _
+            "FORM ID MainForm AT (0 0 160 160)", "MENUID MainMenu", "BEGIN", _
+            "  TITLE ""Main""", _
+            "  BUTTON ""OK"" ID 1001 AT (10 140 AUTO AUTO)", _
+            "END", _
+            "MENU ID MainMenu", "BEGIN", "  PULLDOWN ""File""", "  BEGIN", _
+            "    MENUITEM ""Quit"" ID 1101 ""Q""", _
+            "  END", "END", _
+            "ALERT ID 3000", "BEGIN", "  TITLE ""Oops""", "  MESSAGE ""Sure?""", "  BUTTONS ""Yes""", "END", _
+            "BITMAP ID 4000 ""pic.bmp"""), l_Log, l_Folder)
 
         Assert.Equal(Note & vbCrLf, l_Log)
         Assert.Equal("FORM_RESOURCE MENU_BAR_RESOURCE ALERT_RESOURCE BITMAP_RESOURCE", _
@@ -34,47 +36,54 @@ Public Class ConversionTests
     End Sub
 
     <Fact> Public Sub FontTablesSizeAutoAndCenteredControls()
-        Dim l_Xrd As Xml.XmlDocument = Convert( _
-            "FORM ID 1 AT (0 0 160 160)" & vbLf & "BEGIN" & vbLf & _
-            "  BUTTON ""OK"" ID 2 AT (CENTER@50 140 AUTO AUTO)" & vbLf & _
-            "  BUTTON ""OK"" ID 3 AT (0 0 AUTO AUTO) FONT 2" & vbLf & _
-            "  LABEL ""Name:"" ID 4 AT (CENTER 30)" & vbLf & "END" & vbLf)
+        Dim l_Xrd As Xml.XmlDocument = Convert(Lines( _
+            "FORM ID 1 AT (0 0 160 160)", "BEGIN", _
+            "  BUTTON ""OK"" ID 2 AT (CENTER@50 140 AUTO AUTO)", _
+            "  BUTTON ""OK"" ID 3 AT (0 0 AUTO AUTO) FONT 2", _
+            "  LABEL ""Name:"" ID 4 AT (CENTER 30)", _
+            "END"))
 
         Assert.Equal("38 140 25 12 0 0 27 15", Values(l_Xrd, "//FORM_BUTTON/BOUNDS/*"))
         Assert.Equal("61 30", Values(l_Xrd, "//FORM_LABEL/LOCATION/*"))
     End Sub
 
     <Fact> Public Sub AtTermsTakeThePreviousRectangle()
-        Dim l_Xrd As Xml.XmlDocument = Convert( _
-            "FORM ID 1 AT (0 0 160 160)" & vbLf & "BEGIN" & vbLf & _
-            "  BUTTON ""A"" ID 2 AT (10 20 30 40)" & vbLf & _
-            "  BUTTON ""B"" ID 3 AT (PREVRIGHT+5 PREVTOP PREVWIDTH PREVHEIGHT-2*5)" & vbLf & _
-            "  BUTTON ""C"" ID 4 AT (PREVLEFT PREVBOTTOM+4 2+3*4 7/2)" & vbLf & "END" & vbLf)
+        Dim l_Xrd As Xml.XmlDocument = Convert(Lines( _
+            "FORM ID 1 AT (0 0 160 160)", "BEGIN", _
+            "  BUTTON ""A"" ID 2 AT (10 20 30 40)", _
+            "  BUTTON ""B"" ID 3 AT (PREVRIGHT+5 PREVTOP PREVWIDTH PREVHEIGHT-2*5)", _
+            "  BUTTON ""C"" ID 4 AT (PREVLEFT PREVBOTTOM+4 2+3*4 7/2)", _
+            "END"))
 
         Assert.Equal("10 20 30 40 45 20 30 30 45 54 14 3", Values(l_Xrd, "//FORM_BUTTON/BOUNDS/*"))
     End Sub
 
     <Fact> Public Sub IdsComeFromIncludesOrAreHandedOut()
         Dim l_Folder As String = NewFolder()
-        IO.File.WriteAllText(IO.Path.Combine(l_Folder, "ids.h"), "#define OkButton 1001" & vbLf)
+        IO.File.WriteAllText(IO.Path.Combine(l_Folder, "ids.h"), Lines("#define OkButton 1001"))
 
-        Dim l_Xrd As Xml.XmlDocument = Convert( _
-            "#include ""ids.h""" & vbLf & "FORM ID 1000 AT (0 0 160 160)" & vbLf & "DEFAULTBTNID Nowhere" & vbLf & _
-            "BEGIN" & vbLf & "  BUTTON ""A"" ID OkButton AT (0 0 9 9)" & vbLf & _
-            "  BUTTON ""B"" ID Loose AT (0 0 9 9)" & vbLf & "  BUTTON ""C"" AUTOID AT (0 0 9 9)" & vbLf & _
-            "  BUTTON ""D"" ID Loose AT (0 0 9 9)" & vbLf & "END" & vbLf, , l_Folder)
+        Dim l_Xrd As Xml.XmlDocument = Convert(Lines( _
+            "#include ""ids.h""", _
+            "FORM ID 1000 AT (0 0 160 160)", "DEFAULTBTNID Nowhere", "BEGIN", _
+            "  BUTTON ""A"" ID OkButton AT (0 0 9 9)", _
+            "  BUTTON ""B"" ID Loose AT (0 0 9 9)", _
+            "  BUTTON ""C"" AUTOID AT (0 0 9 9)", _
+            "  BUTTON ""D"" ID Loose AT (0 0 9 9)", _
+            "END"), , l_Folder)
 
         Assert.Equal("0", Values(l_Xrd, "//DEFAULT_BUTTON"))
         Assert.Equal("1001 1002 1003 1002", Values(l_Xrd, "//FORM_BUTTON/ID"))
     End Sub
 
     <Fact> Public Sub ContinuedStringsAlternatePositionsAndNumberLists()
-        Dim l_Log As String
-        Dim l_Xrd As Xml.XmlDocument = Convert( _
-            "FORM ID 1 AT (0 0 160 160)" & vbLf & "BEGIN" & vbLf & _
-            "  LABEL ""Sample ""\" & vbLf & "        ""text"" AUTOID AT (1 2)" & vbLf & _
-            "  PUSHBUTTON ""1"" ID 10 GROUP 3 10 70 20 12" & vbLf & _
-            "  TABLE ID 11 AT (0 90 100 22) COLUMNWIDTHS 40 60 ROWS 2 COLUMNS 2" & vbLf & "END" & vbLf, l_Log)
+        Dim l_Log As String = ""
+        Dim l_Xrd As Xml.XmlDocument = Convert(Lines( _
+            "FORM ID 1 AT (0 0 160 160)", "BEGIN", _
+            "  LABEL ""Sample ""\", _
+            "        ""text"" AUTOID AT (1 2)", _
+            "  PUSHBUTTON ""1"" ID 10 GROUP 3 10 70 20 12", _
+            "  TABLE ID 11 AT (0 90 100 22) COLUMNWIDTHS 40 60 ROWS 2 COLUMNS 2", _
+            "END"), l_Log)
 
         Assert.Equal(Note & vbCrLf, l_Log)
         Assert.Equal("""Sample text""", Values(l_Xrd, "//FORM_LABEL/TEXT"))
@@ -83,14 +92,18 @@ Public Class ConversionTests
     End Sub
 
     <Fact> Public Sub FlagsModalAndAlertTypeTurnOverDefaults()
-        Dim l_Xrd As Xml.XmlDocument = Convert( _
-            "FORM ID 1 AT (0 0 160 160)" & vbLf & "BEGIN" & vbLf & _
-            "  BUTTON ""A"" ID 2 AT (0 0 9 9)" & vbLf & "  BUTTON ""B"" ID 3 AT (0 0 9 9) NOFRAME RIGHTANCHOR" & vbLf & _
-            "  CHECKBOX ""C"" ID 4 AT (0 0 9 9)" & vbLf & "  CHECKBOX ""D"" ID 5 AT (0 0 9 9) CHECKED" & vbLf & _
-            "  FIELD ID 6 AT (0 0 9 9)" & vbLf & "  FIELD ID 7 AT (0 0 9 9) UNDERLINED" & vbLf & "END" & vbLf & _
-            "FORM ID 8 AT (0 0 160 160)" & vbLf & "MODAL" & vbLf & "BEGIN" & vbLf & "END" & vbLf & _
-            "ALERT ID 9" & vbLf & "WARNING" & vbLf & "BEGIN" & vbLf & "END" & vbLf & _
-            "ALERT ID 10" & vbLf & "BEGIN" & vbLf & "END" & vbLf)
+        Dim l_Xrd As Xml.XmlDocument = Convert(Lines( _
+            "FORM ID 1 AT (0 0 160 160)", "BEGIN", _
+            "  BUTTON ""A"" ID 2 AT (0 0 9 9)", _
+            "  BUTTON ""B"" ID 3 AT (0 0 9 9) NOFRAME RIGHTANCHOR", _
+            "  CHECKBOX ""C"" ID 4 AT (0 0 9 9)", _
+            "  CHECKBOX ""D"" ID 5 AT (0 0 9 9) CHECKED", _
+            "  FIELD ID 6 AT (0 0 9 9)", _
+            "  FIELD ID 7 AT (0 0 9 9) UNDERLINED", _
+            "END", _
+            "FORM ID 8 AT (0 0 160 160)", "MODAL", "BEGIN", "END", _
+            "ALERT ID 9", "WARNING", "BEGIN", "END", _
+            "ALERT ID 10", "BEGIN", "END"))
 
         Assert.Equal("TRUE STANDARD_BUTTON_FRAME FALSE NO_BUTTON_FRAME", Values(l_Xrd, "//BUTTON_FRAME | //FORM_BUTTON/LEFT_ANCHOR"))
         Assert.Equal("False True", Values(l_Xrd, "//SELECTED"))
@@ -100,29 +113,41 @@ Public Class ConversionTests
     End Sub
 
     <Fact> Public Sub PulldownsKeepTheirOwnItems()
-        Dim l_Log As String
-        Dim l_Xrd As Xml.XmlDocument = Convert( _
-            "MENU ID 1100" & vbLf & "BEGIN" & vbLf & "  PULLDOWN ""Options""" & vbLf & "  BEGIN" & vbLf & _
-            "    MENUITEM ""About"" ID 1101 ""A""" & vbLf & "    MENUITEM SEPARATOR" & vbLf & _
-            "    MENUITEM ""Help"" ID 1102" & vbLf & "  END" & vbLf & "  PULLDOWN ""Edit""" & vbLf & "  BEGIN" & vbLf & _
-            "    MENUITEM ""Copy"" ID 1111 ""C""" & vbLf & "  END" & vbLf & "END" & vbLf, l_Log)
+        Dim l_Log As String = ""
+        Dim l_Xrd As Xml.XmlDocument = Convert(Lines( _
+            "MENU ID 1100", "BEGIN", _
+            "  PULLDOWN ""Options""", "  BEGIN", _
+            "    MENUITEM ""About"" ID 1101 ""A""", _
+            "    MENUITEM SEPARATOR", _
+            "    MENUITEM ""Help"" ID 1102", _
+            "  END", _
+            "  PULLDOWN ""Edit""", "  BEGIN", _
+            "    MENUITEM ""Copy"" ID 1111 ""C""", _
+            "  END", _
+            "END"), l_Log)
 
         Assert.Equal(Note & vbCrLf, l_Log)
         Assert.Equal("1101 ""About"" ""A"" TRUE 1102 ""Help""", Values(l_Xrd, "//MENU[1]/MENU_ITEMS/MENU_ITEM/*"))
         Assert.Equal("1111 ""Copy"" ""C""", Values(l_Xrd, "//MENU[2]/MENU_ITEMS/MENU_ITEM/*"))
         Assert.Equal("0 0 0 0 0 0 0 0", Values(l_Xrd, "//MENU[2]/BOUNDS/* | //MENU[2]/TITLE_BOUNDS/*"))
 
-        Dim l_Error As Exception = Assert.ThrowsAny(Of Exception)(Function() Convert( _
-            "MENU ID 1100" & vbLf & "BEGIN" & vbLf & "  PULLDOWN" & vbLf & "  BEGIN" & vbLf & "  END" & vbLf & "END" & vbLf))
+        Dim l_Error As Exception = Assert.ThrowsAny(Of Exception)(Function() Convert(Lines( _
+            "MENU ID 1100", "BEGIN", "  PULLDOWN", "  BEGIN", "  END", "END")))
         Assert.Equal("PULLDOWN not correcly defined in input file.", l_Error.Message)
     End Sub
 
     <Fact> Public Sub UnknownKeywordsAndMissingElementsAreLogged()
-        Dim l_Log As String
-        Dim l_Xrd As Xml.XmlDocument = Convert( _
-            "/* two" & vbLf & "   lines */" & vbLf & "FORM ID 1" & vbLf & "// no AT" & vbLf & _
-            "BEGIN" & vbLf & "  LABEL ""x"" AUTOID AT (1 1)" & vbLf & "  SLIDER" & vbLf & "END" & vbLf, l_Log)
+        Dim l_Log As String = ""
+        Dim l_Xrd As Xml.XmlDocument = Convert(Lines( _
+            "/* two", "   lines */", _
+            "FORM ID 1", _
+            "// no AT", _
+            "BEGIN", _
+            "  LABEL ""x"" AUTOID AT (1 1)", _
+            "  SLIDER", _
+            "END"), l_Log)
 
+        ' The lines read to get past a comment are not counted, so SLIDER is on line 5.
         Assert.Equal(Note & vbCrLf & "Unknown keyword 'SLIDER' at line 5" & vbCrLf & _
                      "Keyword at not found in input file." & vbCrLf, l_Log)
         Assert.Equal("1 True", Values(l_Xrd, "//FORM_ID | //FORM_RESOURCE/*[2]"))
