@@ -7,6 +7,7 @@
 ''' </summary>
 Friend Module Conversion
     Public ReadOnly StartPath As String = AppDomain.CurrentDomain.BaseDirectory
+    Public Const Note As String = "Please note that some elements from the input file might be ignored."
 
     Public Function NewFolder() As String
         Dim l_Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
@@ -27,7 +28,7 @@ Friend Module Conversion
         Dim Log As New clsLogger
         Dim pp As New clsPairParser(StartPath)
         Dim ExpO As New clsXrdOutput(pp, StartPath)
-        Log.LogMessage("Please note that some elements from the input file might be ignored.")
+        Log.LogMessage(Note)
         pp.ParseFile(l_File)
         ExpO.StartOutput(l_File & ".xrd")
         a_Log = Log.GetMessage()

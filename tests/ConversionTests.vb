@@ -3,8 +3,6 @@
 ''' </summary>
 Public Class ConversionTests
 
-    Private Const Note As String = "Please note that some elements from the input file might be ignored."
-
     <Fact> Public Sub ConvertsFormMenuAlertAndBitmap()
         Dim l_Folder As String = NewFolder()
         Dim l_Log As String = ""
