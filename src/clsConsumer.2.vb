@@ -232,7 +232,8 @@ Partial Public Class clsConsumer
         Dim l_ClosePara As Integer
         Dim l_OpenPara As Integer
 
-        l_OpenPara = InStr(a_String, "(")
+        ' The last "(" is the innermost, so the first ")" after it is its own.
+        l_OpenPara = InStrRev(a_String, "(")
         If IsNumeric(a_String) Then
             StringMath = Val(a_String)
             Exit Function
@@ -243,13 +244,16 @@ Partial Public Class clsConsumer
             Exit Function
         End If
 
-        ' Each pass handles the first "*" if any, otherwise the first "/", then "+", then "-", so
-        ' every "*" is done before any "/" and every "+" before any "-".
+        ' Each pass handles the first "*" or "/", whichever comes first, and only then the first "+"
+        ' or "-", so each rank goes from left to right. Text with no operator left ends the loop,
+        ' and Val reads it.
         While (Not IsNumeric(a_String))
-            If StringMathCalc(a_String, "*") Then
-            ElseIf StringMathCalc(a_String, "/") Then
-            ElseIf StringMathCalc(a_String, "+") Then
-            ElseIf StringMathCalc(a_String, "-") Then
+            If StringMathCalc(a_String, "*", "/") Then
+            ElseIf StringMathCalc(a_String, "/", "*") Then
+            ElseIf StringMathCalc(a_String, "+", "-") Then
+            ElseIf StringMathCalc(a_String, "-", "+") Then
+            Else
+                Exit While
             End If
         End While
 
@@ -257,7 +261,7 @@ Partial Public Class clsConsumer
 
     End Function
     '================================================================================================
-    Public Function StringMathCalc(ByRef a_Expression As String, ByVal a_Operator As String) As Boolean
+    Public Function StringMathCalc(ByRef a_Expression As String, ByVal a_Operator As String, ByVal a_Rival As String) As Boolean
         '================================================================
         '-  Description: Calculate the mathematical expression
 
@@ -272,7 +276,10 @@ Partial Public Class clsConsumer
         Dim l_Actual1 As String
         Dim l_Actual2 As String
 
-        l_Position = InStr(a_Expression, a_Operator)
+        ' The search starts at the second character, as a minus in front is the sign of the first
+        ' operand. When a_Rival comes before the operator, this pass is left to a_Rival.
+        l_Position = InStr(2, a_Expression, a_Operator)
+        If InStr(2, Left(a_Expression, l_Position), a_Rival) > 0 Then l_Position = 0
         If l_Position > 0 Then
             l_LeftIndex = l_Position - 1
             l_RightIndex = l_Position + 1

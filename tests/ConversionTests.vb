@@ -46,14 +46,19 @@ Public Class ConversionTests
     End Sub
 
     <Fact> Public Sub AtTermsTakeThePreviousRectangle()
-        Dim l_Xrd As Xml.XmlDocument = Convert(Lines( _
+        ' A term that is no number must not keep the arithmetic looping, so the run has a limit.
+        Dim l_Run As Task(Of Xml.XmlDocument) = Task.Run(Function() Convert(Lines( _
             "FORM ID 1 AT (0 0 160 160)", "BEGIN", _
             "  BUTTON ""A"" ID 2 AT (10 20 30 40)", _
             "  BUTTON ""B"" ID 3 AT (PREVRIGHT+5 PREVTOP PREVWIDTH PREVHEIGHT-2*5)", _
             "  BUTTON ""C"" ID 4 AT (PREVLEFT PREVBOTTOM+4 2+3*4 7/2)", _
-            "END"))
+            "  BUTTON ""D"" ID 5 AT (PREVLEFT-50-5 PREVTOP-20+10 40/4*2 WIDTH)", _
+            "END")))
+        Assert.True(l_Run.Wait(30000), "The conversion did not end.")
+        Dim l_Xrd As Xml.XmlDocument = l_Run.Result
 
-        Assert.Equal("10 20 30 40 45 20 30 30 45 54 14 3", Values(l_Xrd, "//FORM_BUTTON/BOUNDS/*"))
+        Assert.Equal("10 20 30 40 45 20 30 30 45 54 14 3 -10 44 20 0", Values(l_Xrd, "//FORM_BUTTON/BOUNDS/*"))
+        Assert.Equal(9, New clsConsumer(StartPath).StringMath("((1+2)*3)"))
     End Sub
 
     <Fact> Public Sub IdsComeFromIncludesOrAreHandedOut()
