@@ -62,11 +62,12 @@ Public Class clsPairParser
 
                 If Left(ln, 2) = "/*" Then
                     i = InStr(ln, "*/", CompareMethod.Text)
-                    Do While i < 1
+                    Do While i < 1 And Not sr.EndOfStream
                         ln = TrimString(sr.ReadLine)
                         i = InStr(ln, "*/", CompareMethod.Text)
                     Loop
-                    ln = Mid(ln, i + 2)
+                    ' A comment left open at the end of the file takes the rest of it.
+                    If i < 1 Then ln = "" Else ln = Mid(ln, i + 2)
                 End If
 
                 ' A "//" line is replaced by the next one, and those lines do not advance
@@ -230,6 +231,13 @@ Public Class clsPairParser
         Dim w As String
         Dim t As String
 
+        ' Numeric IDs are registered first, under the name "-", so GetUniqueId does not hand them
+        ' out to a symbolic ID or AUTOID that comes before them.
+        For i = 0 To m_cStore
+            w = LCase(m_Store(0, i))
+            If (w = "id" Or w = "menuid" Or w = "helpid") And IsNumeric(m_Store(1, i)) Then AddMnemonic("-", m_Store(1, i))
+        Next i
+
         For i = 0 To m_cStore
             w = LCase(m_Store(0, i))
             If w = "id" Or w = "menuid" Or w = "helpid" Then
@@ -243,10 +251,6 @@ Public Class clsPairParser
                         AddMnemonic(m_Store(1, i), t)
                         m_Store(1, i) = t
                     End If
-                Else
-                    ' Numeric IDs are registered under the name "-" so GetUniqueId does not hand
-                    ' them out again.
-                    AddMnemonic("-", m_Store(1, i))
                 End If
             ElseIf w = "autoid" Then
                 t = GetUniqueId()
@@ -302,7 +306,8 @@ Public Class clsPairParser
         Dim Defstring As String
         Dim Font As Integer
 
-        For ln = 0 To m_cStore
+        ' A While loop, as InsertATLine grows m_cStore and a For bound is read only once.
+        Do While ln <= m_cStore
             If LCase(m_Store(0, ln)) = "undefstring" Then
                 Defstring = m_Store(1, ln)
             End If
@@ -346,7 +351,8 @@ Public Class clsPairParser
             ElseIf LCase(m_Store(0, ln)) = "pulldown" Then
                 InsertATLine(ln)
             End If
-        Next ln
+            ln = ln + 1
+        Loop
 
     End Function
 
@@ -569,6 +575,7 @@ Public Class clsPairParser
             End If
             ln = sr.ReadLine
         Loop
+        sr.Close()
 
     End Function
 
@@ -579,8 +586,10 @@ Public Class clsPairParser
         Dim j As Integer
         Dim tWord As String
         Dim Line() As String
+        ' The words are taken from a copy, so a line that is not the alternate form stays whole.
+        Dim Rest As String = a_Line
 
-        Do While Not m_Consumer.ConsumeWord(a_Line, tWord) = 0
+        Do While Not m_Consumer.ConsumeWord(Rest, tWord) = 0
             ReDim Preserve Line(i)
             Line(i) = tWord
             i = i + 1
@@ -689,11 +698,12 @@ Public Class clsPairParser
             For i = 1 To Len(a_Line)
                 If Mid(a_Line, i, 1) = " " Then Exit For
             Next i
+            ' An unclosed quote or parenthesis runs to the end of the line.
             If Left(a_Line, 1) = """" Then
-                i = InStr(2, a_Line, """") + 1
+                i = InStr(2, a_Line & """", """") + 1
             End If
             If Left(a_Line, 1) = "(" Then
-                i = InStr(2, a_Line, ")") + 1
+                i = InStr(2, a_Line & ")", ")") + 1
             End If
 
             ' The word keeps the character straight after a closing quote, so "abc"\ stays one

@@ -72,10 +72,11 @@ Public Class ConversionTests
             "  BUTTON ""B"" ID Loose AT (0 0 9 9)", _
             "  BUTTON ""C"" AUTOID AT (0 0 9 9)", _
             "  BUTTON ""D"" ID Loose AT (0 0 9 9)", _
+            "  BUTTON ""E"" ID 1002 AT (0 0 9 9)", _
             "END"), , l_Folder)
 
         Assert.Equal("0", Values(l_Xrd, "//DEFAULT_BUTTON"))
-        Assert.Equal("1001 1002 1003 1002", Values(l_Xrd, "//FORM_BUTTON/ID"))
+        Assert.Equal("1001 1003 1004 1003 1002", Values(l_Xrd, "//FORM_BUTTON/ID"))
     End Sub
 
     <Fact> Public Sub ContinuedStringsAlternatePositionsAndNumberLists()
@@ -84,12 +85,13 @@ Public Class ConversionTests
             "FORM ID 1 AT (0 0 160 160)", "BEGIN", _
             "  LABEL ""Sample ""\", _
             "        ""text"" AUTOID AT (1 2)", _
+            "  LABEL ""Size"" 1005 AT (5 6)", _
             "  PUSHBUTTON ""1"" ID 10 GROUP 3 10 70 20 12", _
             "  TABLE ID 11 AT (0 90 100 22) COLUMNWIDTHS 40 60 ROWS 2 COLUMNS 2", _
             "END"), l_Log)
 
         Assert.Equal(Note & vbCrLf, l_Log)
-        Assert.Equal("""Sample text""", Values(l_Xrd, "//FORM_LABEL/TEXT"))
+        Assert.Equal("1 2 ""Sample text"" 5 6 ""Size""", Values(l_Xrd, "//FORM_LABEL/LOCATION/* | //FORM_LABEL/TEXT"))
         Assert.Equal("10 70 20 12 3", Values(l_Xrd, "//FORM_PUSH_BUTTON/BOUNDS/* | //FORM_PUSH_BUTTON/GROUP_ID"))
         Assert.Equal("40 60 11 11", Values(l_Xrd, "//COLUMN_WIDTH | //ROW_HEIGHT"))
     End Sub
@@ -127,12 +129,17 @@ Public Class ConversionTests
             "  PULLDOWN ""Edit""", "  BEGIN", _
             "    MENUITEM ""Copy"" ID 1111 ""C""", _
             "  END", _
+            "END", _
+            "FORM ID 1 AT (0 0 160 160)", "BEGIN", _
+            "  BUTTON ""OK"" ID 2 AT (CENTER 140 AUTO AUTO)", _
             "END"), l_Log)
 
         Assert.Equal(Note & vbCrLf, l_Log)
         Assert.Equal("1101 ""About"" ""A"" TRUE 1102 ""Help""", Values(l_Xrd, "//MENU[1]/MENU_ITEMS/MENU_ITEM/*"))
         Assert.Equal("1111 ""Copy"" ""C""", Values(l_Xrd, "//MENU[2]/MENU_ITEMS/MENU_ITEM/*"))
         Assert.Equal("0 0 0 0 0 0 0 0", Values(l_Xrd, "//MENU[2]/BOUNDS/* | //MENU[2]/TITLE_BOUNDS/*"))
+        ' The inserted AT entries must not leave the last entries of the script unworked.
+        Assert.Equal("68 140 25 12", Values(l_Xrd, "//FORM_BUTTON/BOUNDS/*"))
 
         Dim l_Error As Exception = Assert.ThrowsAny(Of Exception)(Function() Convert(Lines( _
             "MENU ID 1100", "BEGIN", "  PULLDOWN", "  BEGIN", "  END", "END")))
