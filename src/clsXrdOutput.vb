@@ -56,10 +56,12 @@ Public Class clsXrdOutput
         m_XmlFile.Formatting = Xml.Formatting.Indented
         m_XmlFile.Indentation = 4
 
-        ' Output always begins at the rule named "root".
-        ProcessKeyword("root")
-
-        m_XmlFile.Close()
+        ' Output always begins at the rule named "root". The file is closed even when a rule fails.
+        Try
+            ProcessKeyword("root")
+        Finally
+            m_XmlFile.Close()
+        End Try
 
     End Function
 
@@ -194,13 +196,13 @@ Public Class clsXrdOutput
         m_XmlFile.WriteElementString("WIDTH", iBitmap.Width)
         m_XmlFile.WriteElementString("HEIGHT", iBitmap.Height)
 
-        ' A palette of 256 entries gives 8 and one of 16 gives 4. An image with no palette gives 0
-        ' entries, and log of 0 is negative infinity, which cannot be converted to Integer and
-        ' throws.
+        ' A palette of 256 entries gives 8 and one of 16 gives 4. An image with no palette, such
+        ' as a true-color one, gives the bits of its pixel format.
         Ecks = iBitmap.Palette.Entries.GetLength(0)
 
-        Bitdepth = Math.Log(Ecks, 2)
+        If Ecks > 0 Then Bitdepth = Math.Log(Ecks, 2) Else Bitdepth = System.Drawing.Image.GetPixelFormatSize(iBitmap.PixelFormat)
         m_XmlFile.WriteElementString("BIT_DEPTH", Bitdepth)
+        iBitmap.Dispose()
 
     End Function
 
@@ -323,8 +325,8 @@ Public Class clsXrdOutput
             End Select
 
             a_LineNo = a_LineNo + 1
-            KeyAction = GetActionByKeyword(m_sDefs(DefStringIndex.Keyword, a_LineNo))
             If a_LineNo = m_cDefs Then Exit While
+            KeyAction = GetActionByKeyword(m_sDefs(DefStringIndex.Keyword, a_LineNo))
         End While
     End Function
 
@@ -353,11 +355,11 @@ Public Class clsXrdOutput
     Private Function GetNameByKeyword(ByVal a_Keyword As String) As String
         Dim Nix As Integer
 
-        While (m_sDefs(DefStringIndex.Keyword, Nix) <> a_Keyword) And (Nix < m_cDefs)
+        While (Nix < m_cDefs) AndAlso (m_sDefs(DefStringIndex.Keyword, Nix) <> a_Keyword)
             Nix = Nix + 1
         End While
 
-        If (m_sDefs(DefStringIndex.Keyword, Nix) = a_Keyword) Then
+        If (Nix < m_cDefs) AndAlso (m_sDefs(DefStringIndex.Keyword, Nix) = a_Keyword) Then
             GetNameByKeyword = m_sDefs(DefStringIndex.XmlString, Nix)
         Else
             m_Logger.LogMessage("Error: Unknown keyword (in function GetNameByKeyword())" & a_Keyword)
@@ -371,34 +373,37 @@ Public Class clsXrdOutput
         Dim cWords As Integer
         Dim Nix As Integer
 
-        sLine = iEin.ReadLine
-
-        While Not sLine Is Nothing
-
-            ' Blank lines and lines beginning with % are skipped. A % after leading spaces is not
-            ' treated as a comment.
-            If Not ((Trim(sLine) = "") Or _
-                    (Left(sLine, 1) = "%")) Then
-
-                ' More than eight words on one line overflow column 7 and throw.
-                ReDim Preserve m_sDefs(7, Nix)
-
-                cWords = 0
-
-                While Len(sLine) > 0
-
-                    Call ConsumeWord(sLine, sWord)
-                    m_sDefs(cWords, Nix) = sWord
-                    cWords = cWords + 1
-                End While
-
-                Nix = Nix + 1
-            End If
-
+        ' The rule file is closed even when a line cannot be loaded.
+        Try
             sLine = iEin.ReadLine
-        End While
 
-        iEin.Close()
+            While Not sLine Is Nothing
+
+                ' Blank lines and lines beginning with % are skipped. A % after leading spaces is
+                ' not treated as a comment.
+                If Not ((Trim(sLine) = "") Or _
+                        (Left(sLine, 1) = "%")) Then
+
+                    ' More than eight words on one line overflow column 7 and throw.
+                    ReDim Preserve m_sDefs(7, Nix)
+
+                    cWords = 0
+
+                    While Len(sLine) > 0
+
+                        Call ConsumeWord(sLine, sWord)
+                        m_sDefs(cWords, Nix) = sWord
+                        cWords = cWords + 1
+                    End While
+
+                    Nix = Nix + 1
+                End If
+
+                sLine = iEin.ReadLine
+            End While
+        Finally
+            iEin.Close()
+        End Try
         m_cDefs = Nix
     End Function
 

@@ -17,17 +17,19 @@ Friend Module Conversion
 
     ''' <summary>
     ''' Writes a_Rcp as test.rcp into a_Folder (a new one when none is given), converts it and
-    ''' returns the written test.rcp.xrd; a_Log gets what the window would show.
+    ''' returns the written test.rcp.xrd; a_Log gets what the window would show. a_Rules stands
+    ''' for the start folder when given.
     ''' </summary>
     Public Function Convert(ByVal a_Rcp As String, Optional ByRef a_Log As String = "", _
-                            Optional ByVal a_Folder As String = Nothing) As Xml.XmlDocument
+                            Optional ByVal a_Folder As String = Nothing, _
+                            Optional ByVal a_Rules As String = Nothing) As Xml.XmlDocument
         Dim l_File As String = IO.Path.Combine(If(a_Folder, NewFolder()), "test.rcp")
         Dim l_Xrd As New Xml.XmlDocument
 
         IO.File.WriteAllText(l_File, a_Rcp)
         Dim Log As New clsLogger
-        Dim pp As New clsPairParser(StartPath)
-        Dim ExpO As New clsXrdOutput(pp, StartPath)
+        Dim pp As New clsPairParser(If(a_Rules, StartPath))
+        Dim ExpO As New clsXrdOutput(pp, If(a_Rules, StartPath))
         Log.LogMessage(Note)
         pp.ParseFile(l_File)
         ExpO.StartOutput(l_File & ".xrd")

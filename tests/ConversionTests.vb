@@ -10,6 +10,9 @@ Public Class ConversionTests
         Using l_Bitmap As New Drawing.Bitmap(16, 8, Drawing.Imaging.PixelFormat.Format1bppIndexed)
             l_Bitmap.Save(IO.Path.Combine(l_Folder, "pic.bmp"), Drawing.Imaging.ImageFormat.Bmp)
         End Using
+        Using l_Bitmap As New Drawing.Bitmap(4, 4, Drawing.Imaging.PixelFormat.Format24bppRgb)
+            l_Bitmap.Save(IO.Path.Combine(l_Folder, "photo.bmp"), Drawing.Imaging.ImageFormat.Bmp)
+        End Using
 
         Dim l_Xrd As Xml.XmlDocument = Convert(Lines( _
             "#include ""ids.h""", _
@@ -21,16 +24,16 @@ Public Class ConversionTests
             "    MENUITEM ""Quit"" ID 1101 ""Q""", _
             "  END", "END", _
             "ALERT ID 3000", "BEGIN", "  TITLE ""Oops""", "  MESSAGE ""Sure?""", "  BUTTONS ""Yes""", "END", _
-            "BITMAP ID 4000 ""pic.bmp"""), l_Log, l_Folder)
+            "BITMAP ID 4000 ""pic.bmp""", "BITMAP ID 4001 ""photo.bmp"""), l_Log, l_Folder)
 
         Assert.Equal(Note & vbCrLf, l_Log)
-        Assert.Equal("FORM_RESOURCE MENU_BAR_RESOURCE ALERT_RESOURCE BITMAP_RESOURCE", _
+        Assert.Equal("FORM_RESOURCE MENU_BAR_RESOURCE ALERT_RESOURCE BITMAP_RESOURCE BITMAP_RESOURCE", _
                      String.Join(" ", l_Xrd.DocumentElement.ChildNodes.Cast(Of Xml.XmlNode)().Select(Function(n) n.Name)))
         Assert.Equal("1000 1000 1100 1100", Values(l_Xrd, "//FORM_RESOURCE/@RESOURCE_ID | //FORM_ID | //FORM_RESOURCE/MENU_ID | //MENU_BAR_RESOURCE/@RESOURCE_ID"))
         Assert.Equal("""Main"" 1001 10 140 25 12", Values(l_Xrd, "//FORM_TITLE/TEXT | //FORM_BUTTON/ID | //FORM_BUTTON/BOUNDS/*"))
         Assert.Equal("""File"" 1101 ""Quit"" ""Q""", Values(l_Xrd, "//MENU/TITLE | //MENU_ITEM/*"))
         Assert.Equal("INFORMATION_ALERT ""Oops"" ""Sure?"" ""Yes""", Values(l_Xrd, "//ALERT_TYPE | //ALERT_RESOURCE/TITLE | //MESSAGE | //BUTTONS/TEXT"))
-        Assert.Equal("16 8 1 ""pic.bmp""", Values(l_Xrd, "//BITMAP/WIDTH | //BITMAP/HEIGHT | //BIT_DEPTH | //BITMAP_FILE"))
+        Assert.Equal("16 8 1 ""pic.bmp"" 4 4 24 ""photo.bmp""", Values(l_Xrd, "//BITMAP/WIDTH | //BITMAP/HEIGHT | //BIT_DEPTH | //BITMAP_FILE"))
     End Sub
 
     <Fact> Public Sub FontTablesSizeAutoAndCenteredControls()
@@ -161,6 +164,16 @@ Public Class ConversionTests
         Assert.Equal(Note & vbCrLf & "Unknown keyword 'SLIDER' at line 5" & vbCrLf & _
                      "Keyword at not found in input file." & vbCrLf, l_Log)
         Assert.Equal("1 True", Values(l_Xrd, "//FORM_ID | //FORM_RESOURCE/*[2]"))
+    End Sub
+
+    <Fact> Public Sub TheLastProgramMayRunToTheEndOfTheRuleFile()
+        Dim l_Rules As String = NewFolder()
+        For Each l_File As String In {"pairs.ini", "fonts.ini"}
+            IO.File.Copy(IO.Path.Combine(StartPath, l_File), IO.Path.Combine(l_Rules, l_File))
+        Next
+        IO.File.WriteAllText(IO.Path.Combine(l_Rules, "xrdmodel.ini"), Lines("root onlytag RESOURCES", "*version 1"))
+
+        Assert.Equal("1", Values(Convert(Lines("FORM ID 1", "BEGIN", "END"), , , l_Rules), "/RESOURCES/VERSION"))
     End Sub
 
     <Fact> Public Sub StorePathKeepsTheFolderOfThePlatformPath()
