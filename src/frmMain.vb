@@ -43,7 +43,8 @@ Public Class frmMain
 
         dlgOpen.Filter = "Resource files (*.rcp)|*.rcp|All files|*.*"
         dlgOpen.CheckPathExists = True
-        dlgOpen.ShowDialog()
+        ' Nothing is converted when the dialog is cancelled.
+        If dlgOpen.ShowDialog() <> DialogResult.OK Then Exit Sub
         TextBox1.Text = "Running..."
 
         Log.LogMessage("Please note that some elements from the input file might be ignored.")
