@@ -93,23 +93,22 @@ Public Class clsXrdOutput
     End Function
 
     Private Function FindProgram(ByVal a_Keyword) As Integer
-        Dim Nix As Integer
+        Dim DefIndex As Integer
         Try
             ' The first matching line wins. Running past the last loaded line raises an index
             ' error, which is reported as "not found".
-            While (a_Keyword <> m_sDefs(DefStringIndex.Keyword, Nix))
-                Nix = Nix + 1
+            While (a_Keyword <> m_sDefs(DefStringIndex.Keyword, DefIndex))
+                DefIndex = DefIndex + 1
             End While
         Catch Ex As Exception
             Throw New Exception("Keyword " & a_Keyword & " not found in xrdmodel.ini.")
         End Try
 
-        FindProgram = Nix
+        FindProgram = DefIndex
     End Function
 
     Private Function ProcessActionKeyword(ByVal a_Word As String) As Integer
         Dim DefIndex As Integer
-        Dim [Nothing] As Integer = 1
 
         DefIndex = FindProgram(a_Word)
 
@@ -135,18 +134,18 @@ Public Class clsXrdOutput
             Case "repeat" : OutputRepeat(a_Word, m_sDefs(DefStringIndex.RepeatTag, DefIndex), m_sDefs(DefStringIndex.RepeatVal, DefIndex))
         End Select
 
-        ProcessActionKeyword = [Nothing]
+        ProcessActionKeyword = 1
 
     End Function
 
     Private Function OutputRepeat(ByVal a_Word As String, ByVal a_Tag As String, ByVal a_Val As String)
-        Dim cEin As Integer
-        Dim iEin As Integer
+        Dim cRepeat As Integer
+        Dim iRepeat As Integer
         ' Val gives 0 for text that is not a number, and nothing is written for 0 or a negative
         ' count.
-        cEin = Val(m_Pp.GetKeywordValue(a_Word))
+        cRepeat = Val(m_Pp.GetKeywordValue(a_Word))
 
-        For iEin = 1 To cEin
+        For iRepeat = 1 To cRepeat
             m_XmlFile.WriteElementString(a_Tag, a_Val)
         Next
 
@@ -155,7 +154,7 @@ Public Class clsXrdOutput
     Private Function ProcessCommand(ByVal a_LineNo As Integer) As Boolean
         ' Static, so the tag chosen by the last matching "#if" stays in force for later "#set"
         ' lines, even in other programs.
-        Static Modal_Write_Xml_Tag As String
+        Static sSetValue As String
         Dim sCommand As String
         Dim bSkip As Boolean
         sCommand = m_sDefs(DefStringIndex.Keyword, a_LineNo)
@@ -164,11 +163,11 @@ Public Class clsXrdOutput
             Case "#if"
                 ' A "\" in place of the input type makes the "#if" unconditional.
                 If m_sDefs(DefStringIndex.ProgramAction, a_LineNo) = "\" Then
-                    Modal_Write_Xml_Tag = m_sDefs(DefStringIndex.XmlString, a_LineNo)
+                    sSetValue = m_sDefs(DefStringIndex.XmlString, a_LineNo)
                 ElseIf (m_Pp.ThereAreMore(m_sDefs(DefStringIndex.ProgramAction, a_LineNo)) <> 0) Then
-                    Modal_Write_Xml_Tag = m_sDefs(DefStringIndex.XmlString, a_LineNo)
+                    sSetValue = m_sDefs(DefStringIndex.XmlString, a_LineNo)
                 End If
-            Case "#set" : m_XmlFile.WriteElementString(m_sDefs(DefStringIndex.ProgramAction, a_LineNo), Modal_Write_Xml_Tag)
+            Case "#set" : m_XmlFile.WriteElementString(m_sDefs(DefStringIndex.ProgramAction, a_LineNo), sSetValue)
             Case "#paus" : MsgBox("paus")
             Case "#ifexist"
                 If (m_Pp.ThereAreMore(m_sDefs(DefStringIndex.ProgramAction, a_LineNo)) <> 0) Then
@@ -185,7 +184,7 @@ Public Class clsXrdOutput
 
     Private Function OutputBitmapSection(ByVal a_FileName As String)
         Dim iBitmap As System.Drawing.Image
-        Dim Ecks As Integer
+        Dim cColors As Integer
         Dim Bitdepth As Integer
 
         ' Strips the first and last character, for example the quotes around "logo.bmp". An empty
@@ -198,9 +197,9 @@ Public Class clsXrdOutput
 
         ' A palette of 256 entries gives 8 and one of 16 gives 4. An image with no palette, such
         ' as a true-color one, gives the bits of its pixel format.
-        Ecks = iBitmap.Palette.Entries.GetLength(0)
+        cColors = iBitmap.Palette.Entries.GetLength(0)
 
-        If Ecks > 0 Then Bitdepth = Math.Log(Ecks, 2) Else Bitdepth = System.Drawing.Image.GetPixelFormatSize(iBitmap.PixelFormat)
+        If cColors > 0 Then Bitdepth = Math.Log(cColors, 2) Else Bitdepth = System.Drawing.Image.GetPixelFormatSize(iBitmap.PixelFormat)
         m_XmlFile.WriteElementString("BIT_DEPTH", Bitdepth)
         iBitmap.Dispose()
 
@@ -242,17 +241,17 @@ Public Class clsXrdOutput
     End Function
 
     Private Function OutputBool(ByVal a_Word As String, ByVal a_Default As String, ByVal a_Modifier As String)
-        Dim sVal As Boolean = True
+        Dim bVal As Boolean = True
         Dim sStrVal As String
 
-        If a_Default = "false" Then sVal = False
+        If a_Default = "false" Then bVal = False
 
         sStrVal = m_Pp.GetKeywordValue(a_Modifier)
 
         ' Only the input value is lowercased, so the modifier in the rule file must be lowercase
         ' to ever match. Any default other than "false" means True.
-        If LCase(sStrVal) = a_Modifier Then sVal = Not sVal
-        m_XmlFile.WriteElementString(UCase(a_Word), sVal.ToString())
+        If LCase(sStrVal) = a_Modifier Then bVal = Not bVal
+        m_XmlFile.WriteElementString(UCase(a_Word), bVal.ToString())
     End Function
 
     Private Function OutputTwoVal(ByVal a_word As String, ByVal a_Default As String, ByVal a_Alternate As String, ByVal a_Modifier As String)
@@ -289,17 +288,17 @@ Public Class clsXrdOutput
     End Function
 
     Private Function HandleCharEscape(ByRef a_Text As String)
-        Dim iEin As Integer
+        Dim iPos As Integer
 
         ' Starts after the opening quote and stops before the last character.
-        iEin = 2
-        While iEin < Len(a_Text)
-            If (Mid(a_Text, iEin, 1) = "\") AndAlso IsNumeric(Mid(a_Text, iEin + 1, 3)) Then
+        iPos = 2
+        While iPos < Len(a_Text)
+            If (Mid(a_Text, iPos, 1) = "\") AndAlso IsNumeric(Mid(a_Text, iPos + 1, 3)) Then
                 ' Replaces the backslash and first digit with "\x". For example, \012 becomes
                 ' \x12. The length does not change, so the index stays valid.
-                a_Text = Mid(a_Text, 1, iEin - 1) & "\x" & Mid(a_Text, iEin + 2)
+                a_Text = Mid(a_Text, 1, iPos - 1) & "\x" & Mid(a_Text, iPos + 2)
             End If
-            iEin = iEin + 1
+            iPos = iPos + 1
         End While
     End Function
 
@@ -353,29 +352,29 @@ Public Class clsXrdOutput
     End Function
 
     Private Function GetNameByKeyword(ByVal a_Keyword As String) As String
-        Dim Nix As Integer
+        Dim DefIndex As Integer
 
-        While (Nix < m_cDefs) AndAlso (m_sDefs(DefStringIndex.Keyword, Nix) <> a_Keyword)
-            Nix = Nix + 1
+        While (DefIndex < m_cDefs) AndAlso (m_sDefs(DefStringIndex.Keyword, DefIndex) <> a_Keyword)
+            DefIndex = DefIndex + 1
         End While
 
-        If (Nix < m_cDefs) AndAlso (m_sDefs(DefStringIndex.Keyword, Nix) = a_Keyword) Then
-            GetNameByKeyword = m_sDefs(DefStringIndex.XmlString, Nix)
+        If (DefIndex < m_cDefs) AndAlso (m_sDefs(DefStringIndex.Keyword, DefIndex) = a_Keyword) Then
+            GetNameByKeyword = m_sDefs(DefStringIndex.XmlString, DefIndex)
         Else
             m_Logger.LogMessage("Error: Unknown keyword (in function GetNameByKeyword())" & a_Keyword)
         End If
     End Function
 
     Private Function LoadDefs(ByVal a_sPath As String)
-        Dim iEin As New System.IO.StreamReader(a_sPath & "\xrdmodel.ini")
+        Dim sr As New System.IO.StreamReader(a_sPath & "\xrdmodel.ini")
         Dim sLine As String
         Dim sWord As String
         Dim cWords As Integer
-        Dim Nix As Integer
+        Dim cDefs As Integer
 
         ' The rule file is closed even when a line cannot be loaded.
         Try
-            sLine = iEin.ReadLine
+            sLine = sr.ReadLine
 
             While Not sLine Is Nothing
 
@@ -385,48 +384,45 @@ Public Class clsXrdOutput
                         (Left(sLine, 1) = "%")) Then
 
                     ' More than eight words on one line overflow column 7 and throw.
-                    ReDim Preserve m_sDefs(7, Nix)
+                    ReDim Preserve m_sDefs(7, cDefs)
 
                     cWords = 0
 
                     While Len(sLine) > 0
 
                         Call ConsumeWord(sLine, sWord)
-                        m_sDefs(cWords, Nix) = sWord
+                        m_sDefs(cWords, cDefs) = sWord
                         cWords = cWords + 1
                     End While
 
-                    Nix = Nix + 1
+                    cDefs = cDefs + 1
                 End If
 
-                sLine = iEin.ReadLine
+                sLine = sr.ReadLine
             End While
         Finally
-            iEin.Close()
+            sr.Close()
         End Try
-        m_cDefs = Nix
+        m_cDefs = cDefs
     End Function
 
     Private Function ConsumeWord(ByRef a_Line As String, ByRef a_Word As String) As Integer
-        Dim iEin As Integer
         Dim iPos As Integer
 
         If a_Line <> "" Then
-            ' If there is no space, iEin ends at Len + 1, so the whole line becomes the word.
-            For iEin = 1 To Len(a_Line)
-                If Mid(a_Line, iEin, 1) = " " Then Exit For
+            ' If there is no space, iPos ends at Len + 1, so the whole line becomes the word.
+            For iPos = 1 To Len(a_Line)
+                If Mid(a_Line, iPos, 1) = " " Then Exit For
             Next
             ' A quoted word runs to the closing quote, keeping its spaces. An unclosed quote makes
             ' InStr return 0, which gives an empty word and leaves the line unchanged.
-            If Left(a_Line, 1) = Chr(34) Then iEin = InStr(2, a_Line, Chr(34))
-            a_Word = Trim(Mid(a_Line, 1, iEin))
-            a_Line = Trim(Mid(a_Line, iEin + 1))
-            iPos = 1
+            If Left(a_Line, 1) = Chr(34) Then iPos = InStr(2, a_Line, Chr(34))
+            a_Word = Trim(Mid(a_Line, 1, iPos))
+            a_Line = Trim(Mid(a_Line, iPos + 1))
+            ConsumeWord = 1
         Else
-            iPos = 0
+            ConsumeWord = 0
             a_Word = ""
         End If
-
-        ConsumeWord = iPos
     End Function
 End Class
