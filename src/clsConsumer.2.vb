@@ -5,7 +5,6 @@ Partial Public Class clsConsumer
         '================================================================
         '-  Description: This function calculates length of the string
 
-        Dim l_Length As Integer
         Dim l_Index As Integer
         Dim l_sum As Integer
 
@@ -17,9 +16,7 @@ Partial Public Class clsConsumer
             l_sum = l_sum + Fontwidth(a_FontId, Asc(Mid(a_Text, l_Index, 1)))
         Next l_Index
 
-        l_Length = l_sum
-
-        TextWidth = l_Length
+        TextWidth = l_sum
 
     End Function
     '================================================================================================
@@ -27,11 +24,7 @@ Partial Public Class clsConsumer
         '================================================================
         '-  Description: This function returns the height of the font
 
-        Dim l_Height As Integer
-
-        l_Height = FontHeight(a_FontId)
-
-        TextHeight = l_Height
+        TextHeight = FontHeight(a_FontId)
 
     End Function
     '================================================================================================
@@ -137,9 +130,6 @@ Partial Public Class clsConsumer
         '-  Description: Parse the string with the delimiters
 
         Dim l_Position As Integer
-        Dim l_String As String
-
-        l_String = Trim(a_Line)
 
         ' The line is expected to start with a quote; the text up to the next quote is returned.
         ' With no closing quote the result is empty and the whole line is kept.
@@ -158,9 +148,6 @@ Partial Public Class clsConsumer
     Public Function ConsumeParethesis(ByRef a_Line As String, ByRef a_String As String)
 
         Dim l_Position As Integer
-        Dim l_String As String
-
-        l_String = Trim(a_Line)
 
         ' The first ")" ends the text, so nested parentheses are not matched.
         l_Position = InStr(2, a_Line, ")", CompareMethod.Text)
@@ -273,8 +260,6 @@ Partial Public Class clsConsumer
         Dim l_Result As String
         Dim l_LeftString As String
         Dim l_RightString As String
-        Dim l_Actual1 As String
-        Dim l_Actual2 As String
 
         ' The search starts at the second character, as a minus in front is the sign of the first
         ' operand. When a_Rival comes before the operator, this pass is left to a_Rival.
@@ -297,19 +282,19 @@ Partial Public Class clsConsumer
             ' When the right scan stopped on a non-digit, the text from there on is kept, and the
             ' index steps back so the operand ends before it.
             If l_RightIndex < Len(a_Expression) Then
-                l_Actual2 = Mid(a_Expression, l_RightIndex)
+                l_RightString = Mid(a_Expression, l_RightIndex)
                 l_RightIndex = l_RightIndex - 1
             Else
-                l_Actual2 = ""
+                l_RightString = ""
             End If
 
             ' Same for the left side: the text up to the scan stop is kept and the operand starts
             ' one character later.
             If l_LeftIndex > 1 Then
-                l_Actual1 = Left(a_Expression, l_LeftIndex)
+                l_LeftString = Left(a_Expression, l_LeftIndex)
                 l_LeftIndex = l_LeftIndex + 1
             Else
-                l_Actual1 = ""
+                l_LeftString = ""
             End If
 
             l_Operand1 = Val(Mid(a_Expression, l_LeftIndex, l_Position - l_LeftIndex))
@@ -333,7 +318,7 @@ Partial Public Class clsConsumer
             End Select
 
             ' The result is spliced back as text so the caller can keep reducing the same string.
-            a_Expression = l_Actual1 & l_Result & l_Actual2
+            a_Expression = l_LeftString & l_Result & l_RightString
             StringMathCalc = True
 
         Else
