@@ -226,7 +226,6 @@ Public Class clsPairParser
     End Function
 
     Private Function HandleIDTags()
-        Dim IdValue As Integer = 1000
         Dim i As Integer
         Dim w As String
         Dim t As String
@@ -357,7 +356,6 @@ Public Class clsPairParser
     End Function
 
     Private Function HandleATTags()
-        Dim IdValue As Integer = 1000
         Dim ln As Integer
         Dim t() As String
         Dim At As StructPrevious
@@ -466,9 +464,9 @@ Public Class clsPairParser
             ' 100 - 20 = 80.
             If Left(a_sValue, 6) = "center" Then
                 If Left(a_sValue, 7) = "center@" Then
-                    a_sValue = Val(Mid(a_sValue, 8)) - Val(a_AutoVal) / 2
+                    a_sValue = Val(Mid(a_sValue, 8)) - a_AutoVal / 2
                 Else
-                    a_sValue = 80 - Val(a_AutoVal) / 2
+                    a_sValue = 80 - a_AutoVal / 2
 
                 End If
 
